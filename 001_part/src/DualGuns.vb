@@ -213,6 +213,55 @@ Partial Public Class DualGuns
     End Sub
 
     ''' <summary>
+    ''' Makes the player's gun entries, in every episode, and adds each in the same order to
+    ''' SecondGunList, as a row of gunsMenu and to gunModelsList.
+    ''' </summary>
+    Private Sub createGunsCFG()
+        glock = newGunCFG("w_glock", Weapon.Handgun_Glock)
+        deagle = newGunCFG("w_eagle", Weapon.Handgun_DesertEagle)
+        uzi = newGunCFG("w_uzi", Weapon.SMG_Uzi)
+        mp5 = newGunCFG("w_mp5", Weapon.SMG_MP5)
+        ak47 = newGunCFG("w_ak47", Weapon.Rifle_AK47)
+        m4 = newGunCFG("w_m4", Weapon.Rifle_M4)
+        shotgun = newGunCFG("w_shotgun", Weapon.Shotgun_Baretta)
+        baretta = newGunCFG("w_pumpshot", Weapon.Shotgun_Basic)
+        CZ75 = newGunCFG("w_cz75", Weapon.Episodic_7)
+        SawOffSG = newGunCFG("w_sawnoff", Weapon.Episodic_6)
+        Uzi2 = newGunCFG("w_gold_uzi", Weapon.Episodic_13)
+        SweeperSG = newGunCFG("w_sweeper", Weapon.Episodic_2)
+        Pistol44 = newGunCFG("w_44a", Weapon.Episodic_9)
+        P90 = newGunCFG("w_p90", Weapon.Episodic_12)
+        Deagle2 = newGunCFG("w_deagle2", Weapon.Episodic_24)
+        AA12 = newGunCFG("w_aa12", Weapon.Episodic_11)
+        AA12Exp = newGunCFG("w_aa12_exp", Weapon.Episodic_10)
+        Settings.Save()
+    End Sub
+
+    ''' <summary>
+    ''' One player gun entry. The model name is also its settings section, and the offsets are read
+    ''' from there in degrees.
+    ''' </summary>
+    Private Function newGunCFG(ByVal sModel As String, ByVal tWeapon As Weapon) As TSecondGun
+        Dim gunCFG As New TSecondGun
+        gunCFG.sModel = sModel
+        gunCFG.mModel = New Model(sModel)
+        gunCFG.tWeapon = tWeapon
+        gunCFG.attachOffset_X = settingsGetString("attachOffset_X", sModel, "0")
+        gunCFG.attachOffset_Y = settingsGetString("attachOffset_Y", sModel, "0")
+        gunCFG.attachOffset_Z = settingsGetString("attachOffset_Z", sModel, "0")
+        gunCFG.rotationOFfset_X = settingsGetString("rotationOffset_X", sModel, "0")
+        gunCFG.rotationOFfset_Y = settingsGetString("rotationOffset_Y", sModel, "0")
+        gunCFG.rotationOFfset_Z = settingsGetString("rotationOffset_Z", sModel, "0")
+        gunCFG.enabled = (settingsGetString("enabled", sModel, "0") = "1")
+        gunCFG.bPlayerGun = True
+
+        SecondGunList.Add(gunCFG)
+        gunsMenu.addItem(sModel, sModel & ": ", gunCFG.enabled, "")
+        gunModelsList.Add(gunCFG.mModel)
+        Return gunCFG
+    End Function
+
+    ''' <summary>
     ''' The sentinel tells an absent key apart from a stored one. A missing key gets sDefault
     ''' written, so the next Save persists it. A stored value equal to the sentinel is also replaced
     ''' by the default.

@@ -65,21 +65,40 @@ public partial class PelriRiaScriptsMenu : Script
         AdMenu = new TmenuItems();
         AdMenu.display_name = sAdText;
         AdMenu.sPreviewImg = ".\\scripts\\DALRIREX.png";
-        try
-        {
-            AdMenu.tex = new Texture(System.IO.File.ReadAllBytes(AdMenu.sPreviewImg));
-            AdMenu.bDrawTex = true;
-        }
-        catch (Exception ex)
-        {
-            Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(ex);
-            AdMenu.bDrawTex = false;
-            Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError();
-        }
+        loadPreview(AdMenu);
         AdMenu.gui = GUID;
         hkActivate = Helper.StringToKey(settingsGetString("show_menu", "general", "Insert"), Keys.Insert);
         sConsoleCmd = settingsGetString("console_command", "general", "jmenu");
         Settings.Save();
+    }
+
+    private void loadPreview(TmenuItems item)
+    {
+        try
+        {
+            item.tex = new Texture(System.IO.File.ReadAllBytes(item.sPreviewImg));
+            item.bDrawTex = true;
+        }
+        catch (Exception ex)
+        {
+            Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(ex);
+            item.bDrawTex = false;
+            Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError();
+        }
+    }
+
+    /// <summary>
+    /// Lists another script's menu. Its parameters are that script's GUID as text, the name to
+    /// show and the path of its preview image.
+    /// </summary>
+    private void addMenuItem(Script sender, ObjectCollection parameters)
+    {
+        tmpMenuItem = new TmenuItems();
+        tmpMenuItem.gui = new Guid(parameters[0].ToString());
+        tmpMenuItem.display_name = parameters[1].ToString();
+        tmpMenuItem.sPreviewImg = parameters[2].ToString();
+        loadPreview(tmpMenuItem);
+        menu.Add(tmpMenuItem);
     }
 
     private void msg(string smsg, int duracao)
