@@ -509,9 +509,9 @@ Partial Public Class DualGuns
 
 
             ElseIf gametimeScale < 1 Then
-                Game.TimeScale = gametimeScale
                 gametimeScale += 0.05
                 If gametimeScale > 1 Then gametimeScale = 1
+                Game.TimeScale = gametimeScale
             End If
         End If
 
