@@ -63,6 +63,7 @@ namespace Host
             catch (Exception e)
             {
                 if (e is TargetInvocationException) e = e.InnerException;
+                Flush();
                 output.WriteLine(scriptName + ": " + e.GetType().Name + ": " + e.Message);
                 return false;
             }
