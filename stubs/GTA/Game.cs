@@ -21,7 +21,7 @@ namespace GTA
     public class Camera
     {
         public Camera() { Direction = new Vector3(0, 1, 0); }
-        public Vector3 Direction { get; set; }
+        public Vector3 Direction { get; private set; }
     }
 
     public static class Game

@@ -35,7 +35,7 @@ namespace GTA.Native
                 case "ATTACH_OBJECT_TO_OBJECT":
                 case "ATTACH_CAR_TO_OBJECT":
                 case "ATTACH_PED_TO_OBJECT":
-                    ((Entity)args[0]).Attach((Entity)args[1], null, At(args, 3), At(args, 6));
+                    ((Entity)args[0]).Attach((Entity)args[1], null, At(args, 3));
                     return null;
                 case "SET_CAR_COLLISION":
                 case "SET_CHAR_COLLISION":

@@ -85,7 +85,6 @@ namespace GTA
         public Entity AttachedTo { get; private set; }
         public Bone? AttachedBone { get; private set; }
         public Vector3 AttachOffset { get; private set; }
-        public Vector3 AttachRotation { get; private set; }
 
         /// <summary>An attached entity follows its owner.</summary>
         public Vector3 Position
@@ -94,12 +93,11 @@ namespace GTA
             set { position = value; }
         }
 
-        internal void Attach(Entity owner, Bone? bone, Vector3 offset, Vector3 rotation)
+        internal void Attach(Entity owner, Bone? bone, Vector3 offset)
         {
             AttachedTo = owner;
             AttachedBone = bone;
             AttachOffset = offset;
-            AttachRotation = rotation;
         }
 
         /// <summary>Leaves the entity where it is, attached to nothing.</summary>
@@ -118,7 +116,7 @@ namespace GTA
 
     public class Object : Entity
     {
-        public void AttachToPed(Ped ped, Bone bone, Vector3 offset, Vector3 rotation) { Attach(ped, bone, offset, rotation); }
+        public void AttachToPed(Ped ped, Bone bone, Vector3 offset, Vector3 rotation) { Attach(ped, bone, offset); }
     }
 
     public class Vehicle : Entity
@@ -137,7 +135,7 @@ namespace GTA
         }
 
         public int Health { get; set; }
-        public Vector3 Direction { get; set; }
+        public Vector3 Direction { get; private set; }
         public PedWeapons Weapons { get; private set; }
         public PedAnimation Animation { get; private set; }
         public bool isShooting { get; set; }
@@ -270,7 +268,5 @@ namespace GTA
         {
             return isPlaying(set, name) ? (Engine.Clock - started) / (float)Duration : 0;
         }
-
-        public string Playing { get { return Engine.Clock - started < Duration ? playing : null; } }
     }
 }
