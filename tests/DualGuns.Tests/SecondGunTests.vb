@@ -1,9 +1,9 @@
 Public Class PlayerGunTests
-    Private Const GlockOn = "[w_glock]|enabled=1|[w_eagle]|enabled=1"
+    Private Const GlockAndEagleOn = "[w_glock]|enabled=1|[w_eagle]|enabled=1"
 
     <Fact>
     Public Sub DrawnEnabledGunGetsItsTwinAndHolsteringHidesIt()
-        Dim game As New Play(GlockOn)
+        Dim game As New Play(GlockAndEagleOn)
         game.Run("weapon Handgun_Glock", "wait 1000")
         Dim twin = game.LeftHand(game.Hero)
         Assert.Equal(New Model("w_glock"), twin.Model)
@@ -16,7 +16,7 @@ Public Class PlayerGunTests
 
     <Fact>
     Public Sub SwitchingGunsChangesTheTwinAndADisabledGunGetsNone()
-        Dim game As New Play(GlockOn)
+        Dim game As New Play(GlockAndEagleOn)
         game.Run("weapon Handgun_Glock", "wait 1000")
         Dim glockTwin = game.LeftHand(game.Hero)
 
@@ -33,7 +33,7 @@ Public Class PlayerGunTests
     <InlineData(2, 2, True)>
     <InlineData(1, 1, False)>
     Public Sub TheTwinFiresWhileThePlayerShoots(ammo As Integer, left As Integer, fires As Boolean)
-        Dim game As New Play(GlockOn)
+        Dim game As New Play(GlockAndEagleOn)
         game.Run("weapon Handgun_Glock", "wait 1000")
         game.Hero.Weapons.Current.Ammo = ammo
 
