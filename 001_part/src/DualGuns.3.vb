@@ -43,7 +43,7 @@ Partial Public Class DualGuns
                 End If
             Next
             For Each obj In droppedGuns
-                If Exists(obj) Then
+                If Exists(obj.g) Then
                     ' Pickup radius is 1.2 units. The pickup adds 20 ammo, then reselects the held
                     ' weapon so the pickup does not switch guns.
                     If Player.Character.Position.DistanceTo(obj.g.Position) <= 1.2 Then
@@ -53,6 +53,7 @@ Partial Public Class DualGuns
                         Player.Character.Weapons.Select(playerWeapon)
                         Native.Function.Call("play_sound_frontend", -1, "FRONTEND_GAME_PICKUP_WEAPON")
                         droppedGuns.Remove(obj)
+                        obj.g.Delete()
                         Exit For
                     End If
                 End If
@@ -118,7 +119,7 @@ Partial Public Class DualGuns
                         Try
                             If p.Weapons.Current = Weapon.Handgun_Glock Then
                                 ' Reuses a dropped gun of the same model before spawning one.
-                                ' findIdleGun leaves that object in droppedGuns.
+                                ' findIdleGun takes that object out of droppedGuns.
                                 tmpGun = Me.findIdleGun(glock.mModel.Hash)
                                 If Not Exists(tmpGun) Then
                                     tmpGun = GTA.World.CreateObject(glock.mModel, Player.Character.Position.Around(5) + Vector3.WorldUp * 50) 'god please forgive me
@@ -217,13 +218,14 @@ Partial Public Class DualGuns
     End Sub
 
     ''' <summary>
-    ''' Returns the first dropped gun with a matching model hash and makes it visible, or Nothing if
-    ''' there is none.
+    ''' Takes the first dropped gun with a matching model hash out of droppedGuns and makes it
+    ''' visible, or returns Nothing if there is none.
     ''' </summary>
     Private Function findIdleGun(ByVal gunModelHash As Integer) As GTA.Object
         For Each obj In droppedGuns
             If Exists(obj.g) AndAlso obj.g.Model.Hash = gunModelHash Then
                 obj.g.Visible = True
+                droppedGuns.Remove(obj)
                 Return obj.g
             End If
         Next

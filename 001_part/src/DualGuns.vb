@@ -290,12 +290,12 @@ Partial Public Class DualGuns
                     gunsMenu.bMenuON = True
                 ElseIf mainMenu.index = 1 Then
                     scriptActive = Not scriptActive
-                    Settings.SetValue("scriptActive", "general", scriptActive)
+                    Settings.SetValue("scriptActive", "general", If(scriptActive, "1", "0"))
                     Settings.Save()
                     mainMenu.updateAdditionalDescription("", mainMenu.index, scriptActive)
                 ElseIf mainMenu.index = 2 Then
                     useHSSlowMo = Not useHSSlowMo
-                    Settings.SetValue("useHSSlowMo", "general", useHSSlowMo)
+                    Settings.SetValue("useHSSlowMo", "general", If(useHSSlowMo, "1", "0"))
                     Settings.Save()
                     mainMenu.updateAdditionalDescription("", mainMenu.index, useHSSlowMo)
                 End If
@@ -630,6 +630,7 @@ Partial Public Class DualGuns
                                 End If
                             Next
                             Dim iTimeout As Int16 = 0
+                            If Exists(newSecondGun.gun) Then newSecondGun.gun.Delete()
                             newSecondGun.gun = Nothing
 
                             ' Up to 10 spawn attempts 10 ms apart. On failure the whole tick ends

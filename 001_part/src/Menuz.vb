@@ -97,8 +97,8 @@ Public Class Menuz
             If index > -1 Then
                 ' The shadow line is drawn first and 2 pixels lower, so the text-colour line sits
                 ' on top of it.
-                e.DrawLine(20, lineHeight + 60 + (lineHeight * index), 20 + 250, lineHeight + 60 + (lineHeight * index), 3, textShadowColor)
-                e.DrawLine(20, lineHeight + 58 + (lineHeight * index), 20 + 250, lineHeight + 58 + (lineHeight * index), 3, textColor)
+                e.DrawLine(20 * width_Coef, (lineHeight + 60 + (lineHeight * index)) * height_Coef, (20 + 250) * width_Coef, (lineHeight + 60 + (lineHeight * index)) * height_Coef, 3, textShadowColor)
+                e.DrawLine(20 * width_Coef, (lineHeight + 58 + (lineHeight * index)) * height_Coef, (20 + 250) * width_Coef, (lineHeight + 58 + (lineHeight * index)) * height_Coef, 3, textColor)
 
                 Try
                     If items(index).bDrawTexture Then
@@ -109,6 +109,10 @@ Public Class Menuz
                 End Try
 
             End If
+        ElseIf timeResetControl > 0 Then
+            ' A menu closed before the countdown ends gives control back at once.
+            timeResetControl = 0
+            player.CanControlCharacter = True
         End If
     End Sub
     ''' <summary>
@@ -149,7 +153,7 @@ Public Class Menuz
 
         ' The countdown drops by 10 on each text draw, which is one per item plus the title each
         ' Tick. With 4 items that is 50 per Tick, so 1000 lasts 20 Ticks. It runs only while the
-        ' menu is drawn.
+        ' menu is drawn; Tick ends it at once when the menu is closed.
         If timeResetControl > 0 Then
             timeResetControl -= 10
             If timeResetControl <= 0 Then

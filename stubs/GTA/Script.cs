@@ -168,8 +168,6 @@ namespace GTA
 
         public void SetValue(string option, string category, string value) { Section(category)[option] = value; }
 
-        public void SetValue(string option, string category, bool value) { SetValue(option, category, value ? "1" : "0"); }
-
         public void Save()
         {
             Directory.CreateDirectory(Path.GetDirectoryName(path));

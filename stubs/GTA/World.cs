@@ -116,6 +116,9 @@ namespace GTA
 
     public class Object : Entity
     {
+        /// <summary>Takes the object out of the world.</summary>
+        public void Delete() { Engine.Entities.Remove(this); }
+
         public void AttachToPed(Ped ped, Bone bone, Vector3 offset, Vector3 rotation) { Attach(ped, bone, offset); }
     }
 

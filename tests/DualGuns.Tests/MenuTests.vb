@@ -17,6 +17,11 @@ Public Class MenuTests
         Assert.Contains("useHSSlowMo=0", game.Settings())
 
         Assert.DoesNotContain("Gun setup", game.Run("key Back", "wait 10", "frame"))
+
+        game.Run("key Insert", "key Return", "wait 10", "key Return", "key Up", "key Return")
+        frame = OpenMainMenu(New Play(keep:=True))
+        Assert.Contains("text ""Script activated: True""", frame)
+        Assert.Contains("text ""Headshot slow motion: True""", frame)
     End Sub
 
     <Fact>
@@ -25,9 +30,12 @@ Public Class MenuTests
         OpenMainMenu(game)
 
         Dim frame = game.Run("key Up", "wait 10", "frame")
-        Assert.Contains("line (20, 135)-(270, 135) width 3 Red", frame)
+        Assert.Contains("line (22.9, 138.9)-(308.6, 138.9) width 3 Red", frame)
         Assert.False(Engine.Player.CanControlCharacter)
         game.Run("wait 300")
+        Assert.True(Engine.Player.CanControlCharacter)
+
+        game.Run("key Up", "key Back", "wait 10")
         Assert.True(Engine.Player.CanControlCharacter)
     End Sub
 
@@ -75,7 +83,7 @@ Public Class MenuTests
             "rect (336, 18) 800x14.5 64000000", "text ""Title"" at (44, 13.5) Black", "text ""Title"" at (40, 12.5) White",
             "rect (336, 38) 800x14.5 64000000", "text ""Row A"" at (44, 33.5) Black", "text ""Row A"" at (40, 32.5) White",
             "rect (336, 50.5) 800x14.5 64000000", "text ""Row B: True"" at (44, 46) Black", "text ""Row B: True"" at (40, 45) White",
-            "line (20, 85)-(270, 85) width 3 Black", "line (20, 83)-(270, 83) width 3 White",
+            "line (40, 42.5)-(540, 42.5) width 3 Black", "line (40, 41.5)-(540, 41.5) width 3 White",
             "sprite 96-byte image at (1000, 50) 100x100"}, g.Calls)
     End Sub
 

@@ -86,6 +86,7 @@ Public Class EnemyGunTests
         Assert.Equal(20, game.Hero.Weapons.Glock.Ammo)
         Assert.Equal(Weapon.Rifle_M4, game.Hero.Weapons.Current.Type)
         Assert.False(twin.Visible)
+        Assert.DoesNotContain(twin, Engine.Entities)
     End Sub
 
     <Fact>
@@ -107,5 +108,8 @@ Public Class EnemyGunTests
         game.Run("kill", "wait 10", "ped Handgun_Glock", "wait 1000")
 
         Assert.Same(twin, game.LeftHand(game.Peds()(1)))
+        game.Hero.Position = twin.Position
+        Assert.DoesNotContain("sound:", game.Run("wait 10"))
+        Assert.True(twin.Visible)
     End Sub
 End Class
