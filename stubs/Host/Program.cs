@@ -156,7 +156,7 @@ namespace Host
                     string[] gun = guns[weapon].Split(' ');
                     if (Me.Weapons[weapon].Ammo == 0) Me.Weapons[weapon].Ammo = 100;
                     Me.Weapons.Select(weapon);
-                    Engine.Entities.Remove(held);
+                    held?.Delete();
                     held = World.CreateObject(gun[0], Me.Position);
                     held.AttachToPed(Me, Bone.Right_Hand, Vector3.Zero, Vector3.Zero);
                     Me.Animation.Play(new AnimationSet(gun[1]), "unholster", 1, AnimationFlags.None);
@@ -164,7 +164,7 @@ namespace Host
                 case "holster":
                     Me.Animation.Play(new AnimationSet(guns[Me.Weapons.Current].Split(' ')[1]), "holster", 1, AnimationFlags.None);
                     Me.Weapons.Select(Weapon.Unarmed);
-                    Engine.Entities.Remove(held);
+                    held?.Delete();
                     held = null;
                     break;
                 case "shoot":
