@@ -67,7 +67,7 @@ Partial Public Class DualGuns
             Try
 
                 ' Walks backwards so RemoveAt does not skip the next entry.
-                For i As Short = CShort(guysWithDualGuns.Count - 1) To 0 Step -1
+                For i As Short = guysWithDualGuns.Count - 1 To 0 Step -1
                     If Not Exists(guysWithDualGuns(i)) OrElse guysWithDualGuns(i).Health <= 0 Then
                         For Each obj In SecondGunList
                             If obj.p = guysWithDualGuns(i) Then
@@ -179,7 +179,7 @@ Partial Public Class DualGuns
                             End If
 
                             If Exists(tmpGun) Then
-                                tmpGun.AttachToPed(p, Bone.Left_Hand, New Vector3(gunTemplate.attachOffset_X, gunTemplate.attachOffset_Y, gunTemplate.attachOffset_Z), New Vector3(Helper.DegreeToRadian(gunTemplate.rotationOFfset_X), Helper.DegreeToRadian(gunTemplate.rotationOFfset_Y), Helper.DegreeToRadian(gunTemplate.rotationOFfset_Z)))
+                                tmpGun.AttachToPed(p, Bone.Left_Hand, New Vector3(gunTemplate.attachOffset_X, gunTemplate.attachOffset_Y, gunTemplate.attachOffset_Z), New Vector3(Helper.DegreeToRadian(gunTemplate.rotationOffset_X), Helper.DegreeToRadian(gunTemplate.rotationOffset_Y), Helper.DegreeToRadian(gunTemplate.rotationOffset_Z)))
                                 guysWithDualGuns.Add(p)
 
                                 ' Copies are made with enabled False, so the player flow skips
@@ -189,9 +189,9 @@ Partial Public Class DualGuns
                                 tmpSecondGun.attachOffset_X = gunTemplate.attachOffset_X
                                 tmpSecondGun.attachOffset_Y = gunTemplate.attachOffset_Y
                                 tmpSecondGun.attachOffset_Z = gunTemplate.attachOffset_Z
-                                tmpSecondGun.rotationOFfset_X = gunTemplate.rotationOFfset_X
-                                tmpSecondGun.rotationOFfset_Y = gunTemplate.rotationOFfset_Y
-                                tmpSecondGun.rotationOFfset_Z = gunTemplate.rotationOFfset_Z
+                                tmpSecondGun.rotationOffset_X = gunTemplate.rotationOffset_X
+                                tmpSecondGun.rotationOffset_Y = gunTemplate.rotationOffset_Y
+                                tmpSecondGun.rotationOffset_Z = gunTemplate.rotationOffset_Z
                                 tmpSecondGun.enabled = False
                                 tmpSecondGun.gun = tmpGun
                                 tmpSecondGun.mModel = gunTemplate.mModel

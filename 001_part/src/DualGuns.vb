@@ -249,9 +249,9 @@ Partial Public Class DualGuns
         gunCFG.attachOffset_X = settingsGetString("attachOffset_X", sModel, "0")
         gunCFG.attachOffset_Y = settingsGetString("attachOffset_Y", sModel, "0")
         gunCFG.attachOffset_Z = settingsGetString("attachOffset_Z", sModel, "0")
-        gunCFG.rotationOFfset_X = settingsGetString("rotationOffset_X", sModel, "0")
-        gunCFG.rotationOFfset_Y = settingsGetString("rotationOffset_Y", sModel, "0")
-        gunCFG.rotationOFfset_Z = settingsGetString("rotationOffset_Z", sModel, "0")
+        gunCFG.rotationOffset_X = settingsGetString("rotationOffset_X", sModel, "0")
+        gunCFG.rotationOffset_Y = settingsGetString("rotationOffset_Y", sModel, "0")
+        gunCFG.rotationOffset_Z = settingsGetString("rotationOffset_Z", sModel, "0")
         gunCFG.enabled = (settingsGetString("enabled", sModel, "0") = "1")
         gunCFG.bPlayerGun = True
 
@@ -679,7 +679,7 @@ Partial Public Class DualGuns
 
                         ' The offsets are stored in degrees and converted to radians for the
                         ' attach.
-                        playerDualGun.gun.AttachToPed(Player.Character, Bone.Left_Hand, New Vector3(CSng(playerDualGun.attachOffset_X), CSng(playerDualGun.attachOffset_Y), CSng(playerDualGun.attachOffset_Z)), New Vector3(Helper.DegreeToRadian(CSng(playerDualGun.rotationOFfset_X)), Helper.DegreeToRadian(CSng(playerDualGun.rotationOFfset_Y)), Helper.DegreeToRadian(CSng(playerDualGun.rotationOFfset_Z))))
+                        playerDualGun.gun.AttachToPed(Player.Character, Bone.Left_Hand, New Vector3(playerDualGun.attachOffset_X, playerDualGun.attachOffset_Y, playerDualGun.attachOffset_Z), New Vector3(Helper.DegreeToRadian(playerDualGun.rotationOffset_X), Helper.DegreeToRadian(playerDualGun.rotationOffset_Y), Helper.DegreeToRadian(playerDualGun.rotationOffset_Z)))
                         ' Waits for the animation to end, plus 100 ms, so the next check does not
                         ' see this same unholster past 0.2 and start over.
                         Do While Player.Character.Animation.isPlaying(animSetGlock, "unholster")
@@ -729,7 +729,7 @@ Partial Public Class DualGuns
         Public PTFX_Shot As String = "wpn_bullet_trace"
         Public shot_sound As String
         Public attachOffset_X, attachOffset_Y, attachOffset_Z As Double
-        Public rotationOFfset_X, rotationOFfset_Y, rotationOFfset_Z As Double
+        Public rotationOffset_X, rotationOffset_Y, rotationOffset_Z As Double
         Public shootPower As Short = 10
         Public enabled As Boolean = False
         Public tWeapon As Weapon
@@ -747,17 +747,17 @@ Partial Public Class DualGuns
                         ' Fires only while the held weapon has more than 1 round.
                         If p.Weapons.Current.Ammo > 1 Then
 
-                            Dim vShoot, vPos, vDir, vRot, playerPed_pos As Vector3
+                            Dim vShoot, vPos, vDir, vRot, aimDirection As Vector3
                             ' The player aims along the camera and other peds along their facing.
                             ' The heading is turned by 1, then the pitch is taken from the
                             ' original direction.
-                            playerPed_pos = Game.CurrentCamera.Direction
+                            aimDirection = Game.CurrentCamera.Direction
                             If p <> playerChar Then
-                                playerPed_pos = p.Direction
+                                aimDirection = p.Direction
                             End If
                             vPos = gun.Position + Vector3.WorldUp * 0.05F
-                            vDir = Helper.HeadingToDirection(Helper.DirectionToHeading(playerPed_pos) - 1)
-                            vDir.Z = playerPed_pos.Z
+                            vDir = Helper.HeadingToDirection(Helper.DirectionToHeading(aimDirection) - 1)
+                            vDir.Z = aimDirection.Z
                             vRot = Helper.DirectionToRotation(vDir, 0)
                             vShoot = vPos + vDir * 50
                             ' These fields only decide whether an effect plays. The effect names
@@ -772,7 +772,7 @@ Partial Public Class DualGuns
                             ' The bullet starts half a unit ahead of the gun along the aim. It is
                             ' fired only for the player, so enemy second guns show effects but
                             ' deal no damage.
-                            vPos += playerPed_pos * 0.5F
+                            vPos += aimDirection * 0.5F
                             If p = playerChar Then
                                 Native.Function.Call("FIRE_SINGLE_BULLET", vPos.X, vPos.Y, vPos.Z, vShoot.X, vShoot.Y, vShoot.Z, CInt(shootPower))
 
