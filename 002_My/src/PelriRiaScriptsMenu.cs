@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
-using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using GTA;
 using GTA.Native;
@@ -11,7 +10,7 @@ public partial class PelriRiaScriptsMenu : Script
     private class TmenuItems
     {
         public string display_name;
-        public Guid gui;
+        public Guid guid;
         public string sPreviewImg;
         public Boolean bDrawTex;
         public GTA.Texture tex;
@@ -66,7 +65,7 @@ public partial class PelriRiaScriptsMenu : Script
         AdMenu.display_name = sAdText;
         AdMenu.sPreviewImg = ".\\scripts\\DALRIREX.png";
         loadPreview(AdMenu);
-        AdMenu.gui = GUID;
+        AdMenu.guid = GUID;
         hkActivate = Helper.StringToKey(settingsGetString("show_menu", "general", "Insert"), Keys.Insert);
         sConsoleCmd = settingsGetString("console_command", "general", "jmenu");
         Settings.Save();
@@ -79,11 +78,9 @@ public partial class PelriRiaScriptsMenu : Script
             item.tex = new Texture(System.IO.File.ReadAllBytes(item.sPreviewImg));
             item.bDrawTex = true;
         }
-        catch (Exception ex)
+        catch (Exception)
         {
-            Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(ex);
             item.bDrawTex = false;
-            Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError();
         }
     }
 
@@ -94,7 +91,7 @@ public partial class PelriRiaScriptsMenu : Script
     private void addMenuItem(Script sender, ObjectCollection parameters)
     {
         tmpMenuItem = new TmenuItems();
-        tmpMenuItem.gui = new Guid(parameters[0].ToString());
+        tmpMenuItem.guid = new Guid(parameters[0].ToString());
         tmpMenuItem.display_name = parameters[1].ToString();
         tmpMenuItem.sPreviewImg = parameters[2].ToString();
         loadPreview(tmpMenuItem);
@@ -108,7 +105,7 @@ public partial class PelriRiaScriptsMenu : Script
 
     private void keyDown(object sender, GTA.KeyEventArgs e)
     {
-        if ((e.Key == hkActivate))
+        if (e.Key == hkActivate)
         {
             bMenuOn = !bMenuOn;
             if (bMenuOn)
@@ -118,29 +115,29 @@ public partial class PelriRiaScriptsMenu : Script
                 menuIndex = 0;
                 AdMenu.bDrawTex = true;
             }
-            foreach (TmenuItems add in menu)
+            foreach (TmenuItems item in menu)
             {
-                SendScriptCommand(add.gui, "closemenu");
+                SendScriptCommand(item.guid, "closemenu");
                 Wait(0);
             }
         }
         if (bMenuOn)
         {
-            if ((e.Key == Keys.Up))
+            if (e.Key == Keys.Up)
             {
-                menuIndex = checked((short)((menuIndex - 1)));
-                if ((menuIndex < 0))
+                menuIndex = checked((short)(menuIndex - 1));
+                if (menuIndex < 0)
                 {
-                    menuIndex = checked((short)((menu.Count - 1)));
+                    menuIndex = checked((short)(menu.Count - 1));
                 }
                 AdMenu.display_name = sAdText;
                 confirmControl = 0;
                 AdMenu.bDrawTex = true;
             }
-            if ((e.Key == Keys.Down))
+            if (e.Key == Keys.Down)
             {
-                menuIndex = checked((short)((menuIndex + 1)));
-                if ((menuIndex > checked((menu.Count - 1))))
+                menuIndex = checked((short)(menuIndex + 1));
+                if (menuIndex > menu.Count - 1)
                 {
                     menuIndex = 0;
                 }
@@ -148,17 +145,17 @@ public partial class PelriRiaScriptsMenu : Script
                 confirmControl = 0;
                 AdMenu.bDrawTex = true;
             }
-            if ((((e.Key == Keys.Up) || (e.Key == Keys.Down)) 
-                        || (myXControl.isButtonDown(myXControl.BUTTON_DPAD_DOWN) 
-                        || myXControl.isButtonDown(myXControl.BUTTON_DPAD_UP))))
+            if (e.Key == Keys.Up || e.Key == Keys.Down
+                        || myXControl.isButtonDown(myXControl.BUTTON_DPAD_DOWN)
+                        || myXControl.isButtonDown(myXControl.BUTTON_DPAD_UP))
             {
                 timeAvoidCellPhone = 50.0;
             }
-            if ((e.Key == Keys.Return))
+            if (e.Key == Keys.Return)
             {
                 if (ReferenceEquals(menu[menuIndex], AdMenu))
                 {
-                    if ((confirmControl == 1))
+                    if (confirmControl == 1)
                     {
                         bMenuOn = false;
                         msg("Opening web browser...", 3000);
@@ -174,12 +171,11 @@ public partial class PelriRiaScriptsMenu : Script
                 else
                 {
                     confirmControl = 0;
-                    SendScriptCommand(menu[menuIndex].gui, "menu");
+                    SendScriptCommand(menu[menuIndex].guid, "menu");
                     bMenuOn = false;
                 }
             }
-            if (((e.Key == Keys.Escape) 
-                        || (e.Key == Keys.Back)))
+            if (e.Key == Keys.Escape || e.Key == Keys.Back)
             {
                 bMenuOn = false;
                 confirmControl = 0;
@@ -193,16 +189,16 @@ public partial class PelriRiaScriptsMenu : Script
 
     private void general_tick(object sender, EventArgs e)
     {
-        if ((timeAvoidCellPhone > 0.0))
+        if (timeAvoidCellPhone > 0.0)
         {
-            if ((!Game.isKeyPressed(Keys.Up) 
-                        && (!Game.isKeyPressed(Keys.Down) 
-                        && (!myXControl.isButtonDown(myXControl.BUTTON_DPAD_DOWN) 
-                        && !myXControl.isButtonDown(myXControl.BUTTON_DPAD_UP)))))
+            if (!Game.isKeyPressed(Keys.Up)
+                        && !Game.isKeyPressed(Keys.Down)
+                        && !myXControl.isButtonDown(myXControl.BUTTON_DPAD_DOWN)
+                        && !myXControl.isButtonDown(myXControl.BUTTON_DPAD_UP))
             {
-                timeAvoidCellPhone = (timeAvoidCellPhone - Interval);
+                timeAvoidCellPhone -= Interval;
             }
-            if ((timeAvoidCellPhone <= 0.0))
+            if (timeAvoidCellPhone <= 0.0)
             {
                 Player.CanControlCharacter = true;
             }
@@ -211,12 +207,11 @@ public partial class PelriRiaScriptsMenu : Script
                 Player.CanControlCharacter = false;
             }
         }
-        short indexOfAdText = checked((short)(menu.IndexOf(AdMenu)));
-        if (((indexOfAdText < 0) 
-                    || ((menu.Count > 0) 
-                    && (indexOfAdText != checked((menu.Count - 1))))))
+        short indexOfAdText = checked((short)menu.IndexOf(AdMenu));
+        if (indexOfAdText < 0
+                    || (menu.Count > 0 && indexOfAdText != menu.Count - 1))
         {
-            if ((indexOfAdText > -1))
+            if (indexOfAdText > -1)
             {
                 menu.Remove(AdMenu);
             }
@@ -226,7 +221,7 @@ public partial class PelriRiaScriptsMenu : Script
 
     private void console_CMD(object sender, ConsoleEventArgs e)
     {
-        if ((e.Command.ToLower() == sConsoleCmd.ToLower()))
+        if (e.Command.ToLower() == sConsoleCmd.ToLower())
         {
             bMenuOn = !bMenuOn;
         }
@@ -234,9 +229,9 @@ public partial class PelriRiaScriptsMenu : Script
 
     private void drawTextWithEffect(GraphicsEventArgs e, string text, double x, double y)
     {
-        e.Graphics.DrawRectangle(((float)((x + 195.0))), ((float)((y + 12.0))), 400, 30, Color.FromArgb(100, 0, 0, 0));
-        e.Graphics.DrawText(text, ((float)((x + 2.0))), ((float)((y + 2.0))), Color.Red);
-        e.Graphics.DrawText(text, ((float)(x)), ((float)(y)), Color.White);
+        e.Graphics.DrawRectangle((float)(x + 195.0), (float)(y + 12.0), 400, 30, Color.FromArgb(100, 0, 0, 0));
+        e.Graphics.DrawText(text, (float)(x + 2.0), (float)(y + 2.0), Color.Red);
+        e.Graphics.DrawText(text, (float)x, (float)y, Color.White);
     }
 
     private void GraphicsEventHandler(object sender, GraphicsEventArgs e)
@@ -250,46 +245,36 @@ public partial class PelriRiaScriptsMenu : Script
             drawTextWithEffect(e, " Esc or Backspace: Cancel", 20.0, 160.0);
             short lastIndex = checked((short)(menu.Count - 1));
             short i = 0;
-            while ((i <= lastIndex))
+            while (i <= lastIndex)
             {
-                drawTextWithEffect(e, menu[i].display_name, 20.0, ((short)((210 + (i * 30)))));
-                i = checked((short)((i + 1)));
+                drawTextWithEffect(e, menu[i].display_name, 20.0, 210 + i * 30);
+                i = checked((short)(i + 1));
             }
             try
             {
-                checked
-                {
-                    e.Graphics.DrawLine(20F, ((float)((238 + (menuIndex * 30)))), 200F, ((float)((238 + (menuIndex * 30)))), 2, Color.Red);
-                }
-                checked
-                {
-                    e.Graphics.DrawLine(20F, ((float)((238 + (menuIndex * 30)))), 200F, ((float)((238 + (menuIndex * 30)))), 3, Color.White);
-                }
-                if ((menu[menuIndex].bDrawTex == true))
+                e.Graphics.DrawLine(20F, 238 + menuIndex * 30, 200F, 238 + menuIndex * 30, 2, Color.Red);
+                e.Graphics.DrawLine(20F, 238 + menuIndex * 30, 200F, 238 + menuIndex * 30, 3, Color.White);
+                if (menu[menuIndex].bDrawTex)
                 {
                     try
                     {
                         e.Graphics.DrawSprite(menu[menuIndex].tex, 475F, 110F, 200F, 200F, 0F);
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
-                        Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(ex);
                         menu[menuIndex].bDrawTex = false;
-                        Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError();
                     }
                 }
             }
-            catch (Exception ex2)
+            catch (Exception)
             {
-                Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(ex2);
-                Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError();
             }
         }
     }
 
     private string settingsGetString(string sOption, string sCategory, string sDefault)
     {
-        if ((Settings.GetValueString(sOption, sCategory, "-666.666.666") == "-666.666.666"))
+        if (Settings.GetValueString(sOption, sCategory, "-666.666.666") == "-666.666.666")
         {
             Settings.SetValue(sOption, sCategory, sDefault);
         }

@@ -3,9 +3,9 @@ using GTA.Native;
 
 public class XControls
 {
-    public Pointer leftSitck_x;
+    public Pointer leftStick_x;
 
-    public Pointer leftSitck_y;
+    public Pointer leftStick_y;
 
     public Pointer rightStick_x;
 
@@ -64,12 +64,12 @@ public class XControls
         BUTTON_STICK_LEFT = 18;
         BUTTON_STICK_RIGHT = 19;
         PacketNumber = 0;
-        leftSitck_x = new Pointer(typeof(int));
-        leftSitck_y = new Pointer(typeof(int));
+        leftStick_x = new Pointer(typeof(int));
+        leftStick_y = new Pointer(typeof(int));
         rightStick_x = new Pointer(typeof(int));
         rightStick_y = new Pointer(typeof(int));
-        leftSitck_x.SetValue(0);
-        leftSitck_y.SetValue(0);
+        leftStick_x.SetValue(0);
+        leftStick_y.SetValue(0);
         rightStick_x.SetValue(0);
         rightStick_y.SetValue(0);
         PacketNumber = 1;
@@ -82,10 +82,9 @@ public class XControls
 
     public void UpdateAnalogueSticksData(short control_number = 0)
     {
-        if ((usingController() 
-                    && (PacketNumber > 0)))
+        if (usingController() && PacketNumber > 0)
         {
-            Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", ((int)(control_number)), leftSitck_x, leftSitck_y, rightStick_x, rightStick_y);
+            Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", (int)control_number, leftStick_x, leftStick_y, rightStick_x, rightStick_y);
         }
     }
 
@@ -93,12 +92,12 @@ public class XControls
     {
         if (usingController())
         {
-            PacketNumber = checked((PacketNumber + 1));
-            if ((PacketNumber > 9999))
+            PacketNumber = checked(PacketNumber + 1);
+            if (PacketNumber > 9999)
             {
                 PacketNumber = 0;
             }
-            return Function.Call<Boolean>("IS_BUTTON_PRESSED", ((int)(control_number)), ((int)(button)));
+            return Function.Call<Boolean>("IS_BUTTON_PRESSED", (int)control_number, (int)button);
         }
         return false;
     }

@@ -115,7 +115,7 @@ namespace ScriptsMenu.Tests
 
             Assert.True(pad.usingController() && pad.isButtonDown(pad.BUTTON_A) && pad.isButtonDown(pad.BUTTON_DPAD_UP));
             Assert.False(pad.isButtonDown(pad.BUTTON_B));
-            Assert.Equal(new object[] { 10, 0, 0, -40 }, new[] { pad.leftSitck_x, pad.leftSitck_y, pad.rightStick_x, pad.rightStick_y }.Select(p => p.Value));
+            Assert.Equal(new object[] { 10, 0, 0, -40 }, new[] { pad.leftStick_x, pad.leftStick_y, pad.rightStick_x, pad.rightStick_y }.Select(p => p.Value));
         }
     }
 }
