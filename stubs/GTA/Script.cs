@@ -111,10 +111,7 @@ namespace GTA
                 Script target = Engine.Scripts.FirstOrDefault(s => s.GUID == c.Target);
                 ScriptCommandDelegate method;
                 if (target != null && target.bound.TryGetValue(c.Name, out method))
-                {
-                    Command command = c;
-                    due.Add(new KeyValuePair<Script, Action>(target, () => method(command.Sender, new ObjectCollection(command.Parameters))));
-                }
+                    due.Add(new KeyValuePair<Script, Action>(target, () => method(c.Sender, new ObjectCollection(c.Parameters))));
             }
             queue.Clear();
             return due;
