@@ -51,7 +51,7 @@ namespace Host
 
         private Ped Me { get { return Engine.Player.Character; } }
 
-        private List<Ped> Peds { get { return Engine.Entities.OfType<Ped>().Where(p => p != Me).ToList(); } }
+        public List<Ped> Peds { get { return Engine.Entities.OfType<Ped>().Where(p => p != Me).ToList(); } }
 
         private bool Safely(string scriptName, Action action)
         {

@@ -40,7 +40,7 @@ Public Class Play
     End Property
 
     Public Function Peds() As List(Of Ped)
-        Return Engine.Entities.OfType(Of Ped)().Where(Function(p) p <> Hero).ToList()
+        Return Session.Peds
     End Function
 
     Public Function LeftHand(owner As Ped) As GTA.Object
